@@ -1,0 +1,7 @@
+' Typed DataSet that getCustomers fills: one table, Customers.
+Public Class Customers
+    Inherits DataSet
+
+    Public ReadOnly Property Customers As DataTable = Tables.Add("Customers")
+
+End Class

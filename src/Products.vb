@@ -1,0 +1,7 @@
+' Typed DataSet that getProducts fills: one table, Products.
+Public Class Products
+    Inherits DataSet
+
+    Public ReadOnly Property Products As DataTable = Tables.Add("Products")
+
+End Class
