@@ -1,4 +1,3 @@
-' Typed DataSet that getCustomers fills: one table, Customers.
 Public Class Customers
     Inherits DataSet
 

@@ -1,4 +1,3 @@
-' Typed DataSet that getProducts fills: one table, Products.
 Public Class Products
     Inherits DataSet
 
