@@ -5,12 +5,14 @@ Module Example
     Sub Main(args() As String)
         Dim data As New DataAccess()
         Dim conn As New SqlConnection(args(0))
+        Dim productID As Integer = CInt(args(2))
+        Dim quantity As Integer = CInt(args(3))
         Dim customers As New Customers()
         data.getCustomers(conn, customers)
         For Each customer As DataRow In customers.Customers.Rows
             Console.WriteLine("Customer {0}: {1}", customer.ItemArray)
         Next
-        Dim product As DataRow = ListProducts(data, conn, CInt(args(2)))
+        Dim product As DataRow = ListProducts(data, conn, productID)
 
         Dim approved As Boolean = data.checkCreditCard()
         Console.WriteLine("Credit check approved: " & approved)
@@ -18,15 +20,15 @@ Module Example
         conn.Open()
         Dim trans As SqlTransaction = conn.BeginTransaction()
         Try
-            data.newOrder(conn, trans, args(1), CInt(args(2)), CInt(args(3)), CDbl(product("UnitPrice")), 0)
-            data.adjustInventory(conn, trans, CInt(args(3)), CInt(args(2)))
+            data.newOrder(conn, trans, args(1), productID, quantity, CDbl(product("UnitPrice")), 0)
+            data.adjustInventory(conn, trans, quantity, productID)
             trans.Commit()
             Console.WriteLine("Order placed")
         Catch ex As SqlException
             trans.Rollback()
             Console.WriteLine("Order refused: " & ex.Errors(0).Message)
         End Try
-        ListProducts(data, conn, CInt(args(2)))
+        ListProducts(data, conn, productID)
     End Sub
 
     ' Lists the products with price and stock, and hands back the row of productID.

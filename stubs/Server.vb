@@ -95,7 +95,7 @@ Public Class Server
         Dim nameLength As Integer = BitConverter.ToUInt16(p, pos)
         Dim sql As String = Nothing
         If nameLength <> &HFFFF Then sql = procedures(Encoding.Unicode.GetString(p, pos + 2, 2 * nameLength))
-        pos += If(sql Is Nothing, 6, 4 + 2 * nameLength)
+        pos += If(nameLength = &HFFFF, 6, 4 + 2 * nameLength)
 
         Dim values As New Dictionary(Of String, Object)
         Dim outputs As New List(Of String)
